@@ -70,6 +70,8 @@ Public Class FormDummy
         ' Stopping first means a scan that outlasts the interval cannot start a second scan; the
         ' tick runs once.
         Timer1.Stop()
+        ' Mono ignores Close on a disabled form, and the designer disables this one.
+        Enabled = True
 
         S_TMP = Format(Now, "yyyy_MM_dd_hh_mm_ss-#####")
         S_DST = GenerateDirectoryName()

@@ -1439,8 +1439,8 @@ namespace jp.co.teldanex.fiscannerManager.Agent
             string FunctionName = "ExecRequestTask.DoSendMailScannerInfo";
 			try
 			{
-                // This whole handler runs inside the try, so its task is removed at the end of
-                // every call, including calls where the task is not yet due.
+                // This whole handler runs inside the try, so once the task is due it is removed,
+                // whether or not the mail could be sent.
                 if (IsTimeToDo(reqTask.TaskTime, currTime))
                 {
                     trace.Info(FunctionName, "start");
@@ -1506,7 +1506,11 @@ namespace jp.co.teldanex.fiscannerManager.Agent
                 trace.Exception(FunctionName, e);
             }
 
-            op.RemoveTask( reqTask.TaskID );
+            // A task that is not yet due stays queued for a later pass.
+            if (IsTimeToDo(reqTask.TaskTime, currTime))
+            {
+                op.RemoveTask( reqTask.TaskID );
+            }
 
             trace.Info(FunctionName, "end.");
         }
@@ -1529,7 +1533,7 @@ namespace jp.co.teldanex.fiscannerManager.Agent
             String FunctionName = "ExecRequestTaskDoNotifySupportStatus";
             try
             {
-                // As with the mail handler, the task is removed after every call, due or not.
+                // As with the mail handler, the task is removed once it is due.
                 if (IsTimeToDo(reqTask.TaskTime, currTime))
                 {
                     trace.Info(FunctionName, "start");
@@ -1557,7 +1561,11 @@ namespace jp.co.teldanex.fiscannerManager.Agent
                 trace.Exception(FunctionName, e);
             }
 
-            op.RemoveTask(reqTask.TaskID);
+            // A task that is not yet due stays queued for a later pass.
+            if (IsTimeToDo(reqTask.TaskTime, currTime))
+            {
+                op.RemoveTask(reqTask.TaskID);
+            }
 
             trace.Info(FunctionName, "end.");
         }

@@ -1,0 +1,7 @@
+namespace jp.co.teldanex.fiscannerManager.Agent
+{
+	/// <summary>
+	/// インベントリ種別
+	/// </summary>
+	internal enum FMInventoryType { NOT_SUPPORT, SUPPORT }
+}
