@@ -5,7 +5,9 @@ namespace jp.co.teldanex.AriesManager.AriesUtil {
 	/// <summary>
 	/// スキャナ動作制御
 	/// </summary>
-	public enum AMScannerAction { SPEC_STOP, SLEEP, NO_CONTROL }
+	/// NO_CONTROL comes first, so a status whose action was never set does not claim a stopped
+	/// scanner.
+	public enum AMScannerAction { NO_CONTROL, SPEC_STOP, SLEEP }
 
 	/// <summary>
 	/// スキャナエラー状態

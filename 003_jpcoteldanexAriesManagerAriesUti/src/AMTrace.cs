@@ -43,7 +43,9 @@ namespace jp.co.teldanex.AriesManager.AriesUtil {
 		/// トレースログ出力クラス コンストラクタ(日単位)
 		/// </summary>
 		public AMTrace(String path, Priotity p, int days) {
-			this.path = path;
+			// Callers give Windows paths; '\' is a separator on every system, so each log keeps
+			// the folder named in its path.
+			this.path = path.Replace('\\', Path.DirectorySeparatorChar);
 			this.priotity = p;
 			this.days = days;
 		}
@@ -52,7 +54,7 @@ namespace jp.co.teldanex.AriesManager.AriesUtil {
 		/// トレースログ出力クラス コンストラクタ(サイズ・世代単位)
 		/// </summary>
 		public AMTrace(String path, Priotity p, int size, int generation) {
-			this.path = path;
+			this.path = path.Replace('\\', Path.DirectorySeparatorChar);
 			this.priotity = p;
 			this.size = size;
 			this.generation = generation;

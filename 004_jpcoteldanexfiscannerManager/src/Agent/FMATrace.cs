@@ -30,7 +30,7 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 			{
 				if (trace == null)
 				{
-					trace = new AMTrace(FMACommonLib.GetAgentCommonAppLocation() + "logs\\FMATrace.log", AMTrace.Priotity.Info, TRACE_SIZE, TRACE_GENERATION);
+					trace = new AMTrace(FMACommonLib.GetAgentCommonAppLocation() + "Logs\\FMATrace.log", AMTrace.Priotity.Info, TRACE_SIZE, TRACE_GENERATION);
 				}
 			}
 			trace.Info(type.ToString(), msg);

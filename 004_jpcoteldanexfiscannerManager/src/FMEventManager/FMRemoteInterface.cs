@@ -175,7 +175,7 @@ namespace jp.co.teldanex.fiscannerManager.FMEventManager
                 AMTrace.Priotity priotity = AMTrace.StringToProiority(agentXml.ServiceRemoteTracePriority);
                 string tracePath =
                    string.Format(
-                   "{0}logs\\FMAServiceRemote.log",
+                   "{0}Logs\\FMAServiceRemote.log",
                    FMACommonLib.GetAgentCommonAppLocation()
                 );
                 // Trace type 2 rotates the log by days. Any other value rotates it by size and
