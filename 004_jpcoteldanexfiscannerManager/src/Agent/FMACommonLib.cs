@@ -4,6 +4,7 @@ using System.Globalization;
 using System.IO;
 using System.Resources;
 using System.Threading;
+using System.Xml;
 
 using jp.co.teldanex.AriesManager.AriesUtil;
 
@@ -167,6 +168,24 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 				}
 			}
 			return false;
+		}
+
+		/// <summary>
+		/// エージェントのフォルダの XML ファイルを読む(ファイルがなければ rootName だけの文書)
+		/// </summary>
+		internal static XmlDocument LoadXml(string fileName, string rootName)
+		{
+			string path = GetAgentCommonAppLocation() + fileName;
+			XmlDocument doc = new XmlDocument();
+			if (File.Exists(path))
+			{
+				doc.Load(path);
+			}
+			else
+			{
+				doc.AppendChild(doc.CreateElement(rootName));
+			}
+			return doc;
 		}
 
 		private static string GetUpdateProcPath()

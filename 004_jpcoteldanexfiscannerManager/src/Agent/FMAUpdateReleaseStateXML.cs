@@ -1,5 +1,4 @@
 using System;
-using System.IO;
 using System.Xml;
 
 namespace jp.co.teldanex.fiscannerManager.Agent
@@ -49,16 +48,7 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 		{
 			// Layout: <FMAUpdateReleaseState><DRIVER>NONE</DRIVER>...</FMAUpdateReleaseState>;
 			// a product without an element (or no file) has no error.
-			string path = Path.Combine(FMACommonLib.GetAgentCommonAppLocation(), FILE_NAME);
-			XmlDocument doc = new XmlDocument();
-			if (File.Exists(path))
-			{
-				doc.Load(path);
-			}
-			else
-			{
-				doc.AppendChild(doc.CreateElement("FMAUpdateReleaseState"));
-			}
+			XmlDocument doc = FMACommonLib.LoadXml(FILE_NAME, "FMAUpdateReleaseState");
 			foreach (string name in Enum.GetNames(typeof(FMAUpdateProductId)))
 			{
 				if (product == null || product == name)
@@ -71,7 +61,7 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 					node.InnerText = error.ToString();
 				}
 			}
-			doc.Save(path);
+			doc.Save(FMACommonLib.GetAgentCommonAppLocation() + FILE_NAME);
 		}
 	}
 }

@@ -1,5 +1,4 @@
 using System;
-using System.IO;
 using System.Xml;
 
 using jp.co.teldanex.AriesManager.AriesUtil;
@@ -34,11 +33,11 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 				// <releaseId>..</releaseId><md5>..</md5><options>..</options></DRIVER>...</FMAUpdateState>
 				Array ids = Enum.GetValues(typeof(FMAUpdateProductId));
 				UpdateProductInfo[] infos = new UpdateProductInfo[ids.Length];
-				XmlDocument doc = Load();
+				XmlDocument doc = FMACommonLib.LoadXml(FILE_NAME, "FMAUpdateState");
 				foreach (FMAUpdateProductId id in ids)
 				{
 					UpdateProductInfo info = new UpdateProductInfo();
-					XmlNode node = doc == null ? null : doc.DocumentElement[id.ToString()];
+					XmlNode node = doc.DocumentElement[id.ToString()];
 					if (node != null)
 					{
 						info.state = (FMAUpdateState)Enum.Parse(typeof(FMAUpdateState), node["state"].InnerText);
@@ -58,12 +57,7 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 		/// </summary>
 		internal void WriteUpdateProductInfo(FMAUpdateProductId id, UpdateProductInfo info)
 		{
-			XmlDocument doc = Load();
-			if (doc == null)
-			{
-				doc = new XmlDocument();
-				doc.AppendChild(doc.CreateElement("FMAUpdateState"));
-			}
+			XmlDocument doc = FMACommonLib.LoadXml(FILE_NAME, "FMAUpdateState");
 			XmlElement node = doc.DocumentElement[id.ToString()];
 			if (node == null)
 			{
@@ -75,29 +69,13 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 			Add(node, "releaseId", info.releaseId.ToString());
 			Add(node, "md5", info.md5);
 			Add(node, "options", info.options);
-			doc.Save(GetPath());
+			doc.Save(FMACommonLib.GetAgentCommonAppLocation() + FILE_NAME);
 			trace.Info("FMAUpdateStateXml.WriteUpdateProductInfo", string.Format("{0}: state={1} releaseId={2}", id, info.state, info.releaseId));
 		}
 
 		private static void Add(XmlElement node, string name, string value)
 		{
 			node.AppendChild(node.OwnerDocument.CreateElement(name)).InnerText = value;
-		}
-
-		private static string GetPath()
-		{
-			return Path.Combine(FMACommonLib.GetAgentCommonAppLocation(), FILE_NAME);
-		}
-
-		private static XmlDocument Load()
-		{
-			if (!File.Exists(GetPath()))
-			{
-				return null;
-			}
-			XmlDocument doc = new XmlDocument();
-			doc.Load(GetPath());
-			return doc;
 		}
 	}
 }
