@@ -73,7 +73,7 @@ Public Class FormDummy
         ' Mono ignores Close on a disabled form, and the designer disables this one.
         Enabled = True
 
-        S_TMP = Format(Now, "yyyy_MM_dd_hh_mm_ss-#####")
+        S_TMP = Format(Now, "yyyy_MM_dd_HH_mm_ss-#####")
         S_DST = GenerateDirectoryName()
         If S_DST.Length = 0 Then
             MsgBox("必要なパラメタ""/DIR:""が指定されていません。", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "fi-5000N Sample Program")

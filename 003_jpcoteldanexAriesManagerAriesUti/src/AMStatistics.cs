@@ -37,7 +37,7 @@ namespace jp.co.teldanex.AriesManager.AriesUtil {
 		/// <summary>
 		/// スキャナスループット統計情報を表すHashTable
 		/// </summary>
-		private Hashtable statisticsValue;
+		private Hashtable statisticsValue = new Hashtable();
 
 		/// <summary>
 		/// スキャナスループット統計情報クラス コンストラクタ
@@ -220,8 +220,14 @@ namespace jp.co.teldanex.AriesManager.AriesUtil {
 		/// </summary>
 		public DateTime LastScanDatetime {
 			get {
-				return DateTime.Parse(
-					this.GetValue(KEY_LASTSCANDATETIME)).ToLocalTime();
+				String val = this.GetValue(KEY_LASTSCANDATETIME);
+				// nullの場合
+				if (String.IsNullOrEmpty(val)) {
+					// DateTime.MinValue marks a last scan that was never set, so such a record sorts
+					// first.
+					return DateTime.MinValue;
+				}
+				return DateTime.Parse(val).ToLocalTime();
 			}
 
 			set {
@@ -258,11 +264,16 @@ namespace jp.co.teldanex.AriesManager.AriesUtil {
 			// Copying through the setters runs the same length checks as for a new record.
 			AMStatistics retStat = new AMStatistics();
 
-			retStat.ScannerTypeName = this.ScannerTypeName;
+			// Device text may lack the model name or the last scan; the clone then lacks it too.
+			if (!String.IsNullOrEmpty(this.GetValue(KEY_SCANNERTYPENAME))) {
+				retStat.ScannerTypeName = this.ScannerTypeName;
+			}
 			retStat.SerialNo = this.SerialNo;
 			retStat.AdfTotalThroughput = this.AdfTotalThroughput;
 			retStat.FbTotalThroughput = this.FbTotalThroughput;
-			retStat.LastScanDatetime = this.LastScanDatetime;
+			if (!String.IsNullOrEmpty(this.GetValue(KEY_LASTSCANDATETIME))) {
+				retStat.LastScanDatetime = this.LastScanDatetime;
+			}
 
 			return retStat;
 		}

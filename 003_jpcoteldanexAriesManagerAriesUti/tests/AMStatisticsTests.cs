@@ -32,6 +32,19 @@ public class AMStatisticsTests {
 	}
 
 	[Fact]
+	public void RecordWithoutModelOrLastScanPrintsClonesAndSortsFirst() {
+		Assert.Equal("", new AMStatistics().ToString());
+		Assert.Equal("", new AMStatistics("").ToString());
+		AMStatistics bare = new AMStatistics("stat_serialno=S");
+		Assert.Equal(DateTime.MinValue, bare.LastScanDatetime);
+		Assert.Equal(new[] { "stat_adftotalthroughput=-1", "stat_fbtotalthroughput=-1", "stat_serialno=S" }, Sorted(bare.Clone().ToString()));
+		AMStatistics dated = new AMStatistics(Device);
+		AMStatistics[] list = { dated, bare };
+		Array.Sort(list);
+		Assert.Same(bare, list[0]);
+	}
+
+	[Fact]
 	public void ModelNameAndSerialLengthLimits() {
 		AMStatistics s = new AMStatistics();
 		s.ScannerTypeName = new String('M', 64);

@@ -101,9 +101,9 @@ public abstract class AgentTest {
 
 	static void Xml(String root, String inner) { File.WriteAllText(Dir + root + ".xml", "<" + root + ">" + inner + "</" + root + ">"); }
 
-	protected void User(bool mail) {
+	protected void User(bool mail, int smtpPort = 0) {
 		Xml("FMAUserSetting", E("Central_Registration", true) + E("MailNotification_MailNotifyControl", mail)
-			+ E("MailNotification_SMTPAddress", "127.0.0.1") + E("MailNotification_SMTPPortNumber", Srv.SmtpPort)
+			+ E("MailNotification_SMTPAddress", "127.0.0.1") + E("MailNotification_SMTPPortNumber", smtpPort == 0 ? Srv.SmtpPort : smtpPort)
 			+ E("MailNotification_FromMailAddress", "agent@test.local") + E("MailNotification_CharCodePage", 20127)
 			+ "<SendScannerInfoMail Address=\"to@test.local\"><Item>ScannerAction</Item></SendScannerInfoMail>");
 	}

@@ -1,6 +1,8 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
 using System.Reflection;
 using System.Threading;
 using jp.co.teldanex.fiscannerManager.Agent;
@@ -22,7 +24,7 @@ public class RuleTests : AgentTest {
 		Scanner("SLEEP");
 		Managed(1);
 		FMExecReqTask task = Start(Req(1, "CheckServerInfo", -1), Req(2, "CheckServerInfo", 3), Req(3, "Inventory", 3),
-			Req(4, "NotifySupportStatus", 3, "UpdateModule=Driver,1.0,False"));
+			Req(4, "NotifySupportStatus", 3, "UpdateModule=Driver,1.0,False"), Req(5, "SendMailScannerInfo", 3, "MailAddress=later@test.local"));
 		try {
 			Assert.False((bool)isTimeToDo.Invoke(task, new object[] { now, now }));
 			Assert.True((bool)isTimeToDo.Invoke(task, new object[] { now, now.AddTicks(1) }));
@@ -30,6 +32,7 @@ public class RuleTests : AgentTest {
 			Assert.True(Wait(() => Task(1) == null && Task(3).Data.Contains("SerialNo=SN1")));
 			Assert.NotNull(Task(2));
 			Assert.NotNull(Task(4));
+			Assert.NotNull(Task(5));
 			Assert.Equal(1, Blocks("NextCheckInfo.log"));
 			Scanner("SLEEP", serial: "SN2");
 			Assert.True(Wait(() => Tasks().Count == 0));
@@ -38,6 +41,21 @@ public class RuleTests : AgentTest {
 		}
 		Assert.Equal(2, Blocks("NextCheckInfo.log"));
 		Assert.Contains("SerialNo=SN1", Read("InventoryInfo.log"));
+		Assert.True(Wait(() => Srv.Mail.Contains("To: later@test.local")));
+	}
+
+	[Fact]
+	public void StopWhileAHandlerOutlastsTheWaitLetsTheThreadEndCleanly() {
+		TcpListener silent = new TcpListener(IPAddress.Loopback, 0);
+		silent.Start();
+		User(true, ((IPEndPoint)silent.LocalEndpoint).Port);
+		FMExecReqTask task = Start(Req(1, "SendMailScannerInfo", -1, "MailAddress=to@test.local"));
+		// The mail waits for a greeting that never comes, past the stop's wait.
+		using (silent.AcceptTcpClient()) {
+			Stop(task);
+		}
+		silent.Stop();
+		Assert.True(Wait(() => Read("Logs/execreqtask.log").TrimEnd().EndsWith("ExecEventTaskThread : end.")));
 	}
 
 	[Fact]

@@ -128,7 +128,7 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 					int threadStopLimit = obj.Task_RequestThreadWaitTime;
 					trace.Info(FunctionName,string.Format("thread join and wait. threadStopLimit={0}",threadStopLimit));
 					// Join waits at most the configured time. When it returns the thread may still
-					// be running, and the trace is disposed regardless.
+					// be running, and then it keeps the trace.
 					thread.Join(threadStopLimit);
 					trace.Info(FunctionName,"end.");
 				}
@@ -140,10 +140,13 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 			}
 			finally
 			{
-				// After this the static trace is null, so any method of this class that traces
-				// throws, including on a thread that is still running.
-				trace.Dispose();
-				trace = null;
+				// A thread still running after the wait goes on tracing, so the trace is released
+				// only once the thread has ended.
+				if (!thread.IsAlive)
+				{
+					trace.Dispose();
+					trace = null;
+				}
 			}
 		}
     

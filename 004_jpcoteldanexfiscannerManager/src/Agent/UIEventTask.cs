@@ -162,7 +162,10 @@ namespace jp.co.teldanex.fiscannerManager.Agent
         {
             // Stores a pending message-box notice. It stays until RemoveMessageBoxInfo clears it,
             // which GetEventInfoList does right after copying.
-            eventInfo.SetMessageBoxInfo(eventTime, level, message);
+            lock (eventInfo)
+            {
+                eventInfo.SetMessageBoxInfo(eventTime, level, message);
+            }
         }
 
         // 【関 数 名】  RemoveMessageBoxInfo
@@ -185,7 +188,10 @@ namespace jp.co.teldanex.fiscannerManager.Agent
         {
             // The callee is spelled SetBallonInfo on FMEventInfo, and the call must match that
             // name.
-            eventInfo.SetBallonInfo(level, message);
+            lock (eventInfo)
+            {
+                eventInfo.SetBallonInfo(level, message);
+            }
         }
 
         // 【関 数 名】  RemoveBalloonInfo

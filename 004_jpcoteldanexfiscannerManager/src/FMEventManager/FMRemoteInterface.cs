@@ -31,12 +31,17 @@ namespace jp.co.teldanex.fiscannerManager.FMEventManager
                 UIEventTask uiEventTask = UIEventTask.GetInstance();
                 if (uiEventTask.EventInfo != null)
                 {
-                    // メッセージ情報をコピーして返却する
-                    eventInfo = uiEventTask.EventInfo.Clone();
-                    // If either removal throws after the clone, the method returns -1. The ref
-                    // parameter may already hold the snapshot by then.
-                    uiEventTask.RemoveMessageBoxInfo();
-                    uiEventTask.RemoveBalloonInfo();
+                    // The lock keeps a notice stored by the service thread from falling between
+                    // the copy and the removal.
+                    lock (uiEventTask.EventInfo)
+                    {
+                        // メッセージ情報をコピーして返却する
+                        eventInfo = uiEventTask.EventInfo.Clone();
+                        // If either removal throws after the clone, the method returns -1. The ref
+                        // parameter may already hold the snapshot by then.
+                        uiEventTask.RemoveMessageBoxInfo();
+                        uiEventTask.RemoveBalloonInfo();
+                    }
                 }
                 return 0;
             }
