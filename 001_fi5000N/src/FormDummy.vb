@@ -81,7 +81,7 @@ Public Class FormDummy
             Exit Sub
         End If
 
-        Ret = AxFiScn1.OpenScanner(CType(Handle.ToInt32, Integer))
+        Ret = AxFiScn1.OpenScanner(Handle.ToInt32)
         If Ret <> 0 Then
             ErrorCode = AxFiScn1.ErrorCode
             MsgBox("スキャナのオープンでエラーが発生しました。" & vbCr & vbTab & "エラーコード：" & HexString(ErrorCode), CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "fi-5000N Sample Program")
@@ -92,10 +92,10 @@ Public Class FormDummy
         AxFiScn1.ShowSourceUI = False
         AxFiScn1.FileName = S_DST & "\" & S_TMP
 
-        Ret = AxFiScn1.StartScan(CType(Handle.ToInt32, Integer))
+        Ret = AxFiScn1.StartScan(Handle.ToInt32)
         ' ErrorCode is read before CloseScanner, so the code shown is the one StartScan left.
         ErrorCode = AxFiScn1.ErrorCode
-        AxFiScn1.CloseScanner(CType(Handle.ToInt32, Integer))
+        AxFiScn1.CloseScanner(Handle.ToInt32)
 
         If Ret <> 0 Then
             MsgBox("読み取りでエラーが発生しました。" & vbCr & vbTab & "エラーコード：" & HexString(ErrorCode), CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "fi-5000N Sample Program")

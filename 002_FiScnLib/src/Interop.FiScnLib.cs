@@ -21,7 +21,7 @@ namespace FiScnLib
       // exposes as a connection point, or FindConnectionPoint fails.
       Guid eventsGuid = new Guid(new byte[] { 82, 245, 61, 56, 104, 181, 102, 78, 153, 198, 138, 187, 238, 149, 21, 55 });
       m_ConnectionPointContainer.FindConnectionPoint(ref eventsGuid, out connectionPoint);
-      m_ConnectionPoint = (IConnectionPoint)connectionPoint;
+      m_ConnectionPoint = connectionPoint;
       // Every teardown path clears this list together with m_ConnectionPoint, so replacing it here
       // drops no advised sink.
       m_aEventSinkHelpers = new ArrayList();

@@ -134,7 +134,7 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 				}
 				catch (Exception e)
 				{
-					trace.Info(FunctionName,string.Format("End : This isn't error."));
+					trace.Info(FunctionName,"End : This isn't error.");
 					trace.Exception(FunctionName,e);
 				}
 			}
@@ -524,9 +524,9 @@ namespace jp.co.teldanex.fiscannerManager.Agent
 						{
 							Random rnd = new Random();
 							FMAgentSettingXml obj = new FMAgentSettingXml(trace);
-							int num = FMACommonLib.GetRetryInterval(obj.Maintenance_IntervalRange, obj.Maintenance_Interval, rnd);
+							int retryInterval = FMACommonLib.GetRetryInterval(obj.Maintenance_IntervalRange, obj.Maintenance_Interval, rnd);
 							
-							op.RequestTask(FMOperateReqFile.FuncType.AutoUpdate,num);
+							op.RequestTask(FMOperateReqFile.FuncType.AutoUpdate,retryInterval);
 						}
 					}
                 }

@@ -125,7 +125,7 @@ namespace jp.co.teldanex.fiscannerManager.FMEventManager
             try
             {
                 // スリープ秒数
-                long sleepTime = 1000;
+                int sleepTime = 1000;
 
                 // Polls once a second. With waitStatusFlag true, the loop has no timeout and
                 // blocks the remoting call until mail, trap, update and server connection all
@@ -144,7 +144,7 @@ namespace jp.co.teldanex.fiscannerManager.FMEventManager
                         if (waitStatusFlag)
                         {
                             // 待ちする場合はスリープして継続
-                            System.Threading.Thread.Sleep((int)sleepTime);
+                            System.Threading.Thread.Sleep(sleepTime);
                         }
                         else
                         {
